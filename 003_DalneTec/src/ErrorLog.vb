@@ -97,13 +97,29 @@ Public Class ErrorLog
     ' Public API
     ' ====================================================================================================
     Public Function WriteError(ByVal v_strErrorMessage As String) As Boolean
+        Return WriteEntry(m_strNODE_ERROR, v_strErrorMessage)
+    End Function
+
+    Public Function WriteInfo(ByVal v_strInfoMessage As String) As Boolean
+        Return WriteEntry(m_strNODE_INFO, v_strInfoMessage)
+    End Function
+
+    Public Function WriteWarning(ByVal v_strWarningMessage As String) As Boolean
+        Return WriteEntry(m_strNODE_WARNING, v_strWarningMessage)
+    End Function
+
+    ' ====================================================================================================
+    ' Private API
+    ' ====================================================================================================
+    ' **** Appends an entry named v_strNodeName (Error, Info or Warning) and saves the log.
+    Private Function WriteEntry(ByVal v_strNodeName As String, ByVal v_strErrorMessage As String) As Boolean
         Dim objErrorNode As XmlNode
 
         Try
             ' Returns False rather than throwing when no log is loaded.
             If m_objErrorLog Is Nothing Then Return False
 
-            objErrorNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strErrorMessage, _
+            objErrorNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strNodeName, v_strErrorMessage, _
                                         DateTime.Now.ToLongDateString, DateTime.Now.ToLongTimeString)
             If objErrorNode Is Nothing Then Return False
 
@@ -121,25 +137,6 @@ Public Class ErrorLog
         End Try
     End Function
 
-    Public Function WriteInfo(ByVal v_strInfoMessage As String) As Boolean
-        Try
-            If m_objErrorLog Is Nothing Then Return False
-        Catch exception As Exception
-            Return False
-        End Try
-    End Function
-
-    Public Function WriteWarning(ByVal v_strWarningMessage As String) As Boolean
-        Try
-            If m_objErrorLog Is Nothing Then Return False
-        Catch exception As Exception
-            Return False
-        End Try
-    End Function
-
-    ' ====================================================================================================
-    ' Private API
-    ' ====================================================================================================
     Private Function Initialise(ByVal v_strErrorLogName As String, ByVal v_strErrorLogDirectory As String, _
                                 ByVal v_strApplicationName As String) As Boolean
         Try
@@ -214,13 +211,13 @@ Public Class ErrorLog
     ' ----------------------------------------------------------------------------------------------------
     ' The Error log file structure is xml.
     ' ----------------------------------------------------------------------------------------------------
-    Private Function GetErrorNode(ByVal v_objParentNode As XmlNode, ByVal v_strMessage As String, _
+    Private Function GetErrorNode(ByVal v_objParentNode As XmlNode, ByVal v_strNodeName As String, ByVal v_strMessage As String, _
                                     ByVal v_strDate As String, ByVal v_strTime As String) As XmlNode
         Dim objChildNode As XmlNode
 
         Try
-            ' **** Get the Error node.
-            objChildNode = GetSetNode(v_objParentNode.OwnerDocument, m_strNODE_ERROR, "", False)
+            ' **** Get the Error, Info or Warning node.
+            objChildNode = GetSetNode(v_objParentNode.OwnerDocument, v_strNodeName, "", False)
             If objChildNode Is Nothing Then Return Nothing
 
             ' **** Set the Error details.
