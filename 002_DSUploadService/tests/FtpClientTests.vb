@@ -6,7 +6,7 @@ Imports Xunit
 ''' Runs against the FTP server that the test command starts with the ftp* settings.
 ''' </summary>
 Public Class FtpClientTests
-    Private Function NewClient(ByVal strPassword As String) As RDMFTPClient.FtpClient
+    Friend Shared Function NewClient(ByVal strPassword As String) As RDMFTPClient.FtpClient
         Dim config As Specialized.NameValueCollection = ConfigurationSettings.AppSettings
         Return New RDMFTPClient.FtpClient(config("ftpHost"), config("ftpPath"), config("ftpUsername"), _
                                           strPassword, CInt(config("ftpPort")))
