@@ -16,7 +16,13 @@ trap 'exit 130' INT TERM
     > "$RUN_DIR/ftp.log" 2>&1 & pids+=($!)
 /usr/bin/python3 -u -W ignore -m smtpd -n -c DebuggingServer localhost:25 > "$RUN_DIR/smtp.log" 2>&1 & pids+=($!)
 /usr/bin/python3 -u stubs/PlanNetDocManagement.py 8731 > "$RUN_DIR/webservice.log" 2>&1 & pids+=($!)
-for port in 2121 25 8731; do
+ports="2121 25 8731"
+if [ "$mode" = test ]; then
+    /usr/bin/python3 -u stubs/tds_server.py 14330 005_LorneZa/tests/procedures "$RUN_DIR/sqlserver.db" \
+        > "$RUN_DIR/sqlserver.log" 2>&1 & pids+=($!)
+    ports="$ports 14330"
+fi
+for port in $ports; do
     until (: > /dev/tcp/127.0.0.1/$port) 2>/dev/null; do sleep 0.2; done
 done
 

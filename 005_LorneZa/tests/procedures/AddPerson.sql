@@ -1,0 +1,1 @@
+INSERT INTO People (Name, Score) VALUES (@Name, @Score);

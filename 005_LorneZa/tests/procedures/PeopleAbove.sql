@@ -1,0 +1,1 @@
+SELECT PersonID, Name, Score FROM People WHERE Score > @MinScore ORDER BY PersonID;

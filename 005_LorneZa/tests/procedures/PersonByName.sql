@@ -1,0 +1,1 @@
+SELECT PersonID, Name, Score FROM People WHERE Name = @Name;
