@@ -6,6 +6,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 mode=${1:?usage: ./run.sh test|start}
 export MONO_IOMAP=all RUN_DIR="$PWD/run/$mode"
+if [ "$mode" = test ]; then rm -rf "$RUN_DIR"; fi   # each test run starts from empty servers
 mkdir -p "$RUN_DIR/ftp"
 dotnet build DSUpload.slnx
 
