@@ -37,13 +37,18 @@ Public Class DSUploadTests
         objOnStop.Invoke(objService, Nothing)
     End Sub
 
+    Private Function LoggedIn() As RDMFTPClient.FtpClient
+        Dim client As RDMFTPClient.FtpClient = FtpClientTests.NewClient(ConfigurationSettings.AppSettings("ftpPassword"))
+        Assert.True(client.Login())
+        Return client
+    End Function
+
     ''' <summary>
     ''' The file's text on the FTP server, or Nothing when the server does not send it.
     ''' </summary>
     Private Function RemoteText(ByVal strName As String) As String
-        Dim client As RDMFTPClient.FtpClient = FtpClientTests.NewClient(ConfigurationSettings.AppSettings("ftpPassword"))
+        Dim client As RDMFTPClient.FtpClient = LoggedIn()
         Dim strLocal As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Assert.True(client.Login())
         client.DownloadFile(strName, strLocal)
         client.CloseConnection()
         If Not File.Exists(strLocal) Then Return Nothing
@@ -62,8 +67,7 @@ Public Class DSUploadTests
         Dim strReturned As String = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName, "UpdateStagingData.xml")
         File.WriteAllText(strReturned, "<dsUpdateStaging><VTblUpdateStaging><FileID>7</FileID><PublishStatus>1</PublishStatus></VTblUpdateStaging>" & _
                                        "<VTblUpdateStaging><FileID>8</FileID><PublishStatus>3</PublishStatus></VTblUpdateStaging></dsUpdateStaging>")
-        Dim client As RDMFTPClient.FtpClient = FtpClientTests.NewClient(ConfigurationSettings.AppSettings("ftpPassword"))
-        Assert.True(client.Login())
+        Dim client As RDMFTPClient.FtpClient = LoggedIn()
         client.UploadFile(strReturned)
         client.CloseConnection()
 
@@ -87,8 +91,7 @@ Public Class DSUploadTests
         File.WriteAllText("./publish/" & strDocument, "published document")
         RunActionQuery("Insert into TblPublish(FileID, FilePath, PublishStatus) values (1, ""./publish/" & strDocument & """, 1)")
         RunActionQuery("Insert into TblPublish(FileID, FilePath, PublishStatus) values (2, ""./publish/missing.txt"", 1)")
-        Dim client As RDMFTPClient.FtpClient = FtpClientTests.NewClient(ConfigurationSettings.AppSettings("ftpPassword"))
-        Assert.True(client.Login())
+        Dim client As RDMFTPClient.FtpClient = LoggedIn()
         client.DeleteFile("DSUploadMetaData.xml")
         client.CloseConnection()
         Dim intCalls As Integer = Count("webservice.log", "StartService")
