@@ -10,10 +10,13 @@ Public Class OLEDBDataServices
         Dim objCommand As New OleDbCommand(strsql, objCon)
         objCommand.CommandType = CommandType.Text
         objCon.Open()
-        objCommand.ExecuteNonQuery()
-        objCommand.Dispose()
-        objCon.Close()
-        objCon.Dispose()
+        Try
+            objCommand.ExecuteNonQuery()
+        Finally
+            objCommand.Dispose()
+            objCon.Close()
+            objCon.Dispose()
+        End Try
 
         objCommand = Nothing
         objCon = Nothing
@@ -24,11 +27,14 @@ Public Class OLEDBDataServices
         Dim objCommand As New OleDbCommand(strsql, objCon)
         objCommand.CommandType = CommandType.Text
         objCon.Open()
-        ' Takes the first column of the first row, converted to Integer.
-        RunScalarQuery = objCommand.ExecuteScalar()
-        objCommand.Dispose()
-        objCon.Close()
-        objCon.Dispose()
+        Try
+            ' Takes the first column of the first row, converted to Integer.
+            RunScalarQuery = objCommand.ExecuteScalar()
+        Finally
+            objCommand.Dispose()
+            objCon.Close()
+            objCon.Dispose()
+        End Try
         objCommand = Nothing
         objCon = Nothing
     End Function

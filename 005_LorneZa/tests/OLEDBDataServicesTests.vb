@@ -42,4 +42,20 @@ Public Class OLEDBDataServicesTests
     Public Sub RefusedSqlReturnsTheEngineErrorCode()
         Assert.NotEqual(0, RunDatasetQuery("Select * from NoSuchTable", New DataSet))
     End Sub
+
+    <Fact>
+    Public Sub FailedActionAndScalarQueriesCloseTheirConnection()
+        Dim intOpen As Integer = OpenHandles()
+        Assert.ThrowsAny(Of Exception)(Sub() RunActionQuery("Insert into NoSuchTable(FileID) values (1)"))
+        Assert.ThrowsAny(Of Exception)(Sub() RunScalarQuery("Select 'not a number'"))
+        Assert.Equal(intOpen, OpenHandles())
+    End Sub
+
+    ''' <summary>
+    ''' How many of this process's open files are the test database.
+    ''' </summary>
+    Private Shared Function OpenHandles() As Integer
+        Dim strDatabase As String = Path.GetFullPath("LorneZaTests.db")
+        Return Directory.GetFiles("/proc/self/fd").Count(Function(f) Mono.Unix.UnixPath.TryReadLink(f) = strDatabase)
+    End Function
 End Class
