@@ -88,7 +88,7 @@ Public Class DSUpload
         '
         'Timer1
         '
-        Me.Timer1.Enabled = True
+        Me.Timer1.Enabled = False
 
         '
         'DSUpload

@@ -23,8 +23,7 @@ Public Class DSUploadTests
     End Sub
 
     ''' <summary>
-    ''' Starts the service as its host does, runs its timer handler once and stops it. The methods are
-    ''' looked up first: the designer's timer runs from construction until OnStart sets Interval.
+    ''' Starts the service as its host does, runs its timer handler once and stops it.
     ''' </summary>
     Private Sub RunService()
         Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
@@ -132,5 +131,12 @@ Public Class DSUploadTests
 
         Assert.Contains(m_strNoPublishFolder, File.ReadAllText("./logs/DSError.Log"))
         Assert.Equal(intSent + 1, Count("smtp.log", m_strNoPublishFolder))
+    End Sub
+
+    <Fact>
+    Public Sub TimerWaitsForOnStart()
+        Dim objService As New DSUploadService.DSUpload
+        Threading.Thread.Sleep(500)
+        Assert.False(File.Exists("./logs/DSUpload" & Date.Now.ToString("ddMMyy") & ".txt"))
     End Sub
 End Class
