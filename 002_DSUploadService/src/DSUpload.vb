@@ -172,9 +172,9 @@ Public Class DSUpload
                     Trace.WriteLineIf(swBoolean.Enabled, "6- Populate dataset with returned XML file (update file for dbstaging).")
                     Dim VTblRow As dsUpdateStaging.VTblUpdateStagingRow
                     Dim intStatus As Integer
-                    ' Returned status 1 becomes 2 and 3 becomes 4. Any other value reuses
-                    ' intStatus from the previous row, or 0 for the first row.
+                    ' Returned status 1 becomes 2 and 3 becomes 4. Any other value gives 0.
                     For Each VTblRow In dsUpdateFile.Tables(0).Rows
+                        intStatus = 0
                         'Update with new status, if it is success(2 on staging db) or fail(4 on staging db)
                         If VTblRow.PublishStatus = 1 Then
                             intStatus = 2
