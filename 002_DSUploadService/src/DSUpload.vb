@@ -397,8 +397,8 @@ Public Class DSUpload
     End Sub
 
     ''' <summary>
-    ''' Opens a new FTP connection for every file. If Login returns False, nothing is uploaded and
-    ''' no exception is raised here, so the caller still writes its audit row.
+    ''' Opens a new FTP connection for every file. A refused login or upload throws, so the caller
+    ''' neither writes its audit row nor goes on as if the file were sent.
     ''' </summary>
     Private Sub ftpTransferFile(ByVal strFileName As String)
         Dim config As NameValueCollection = ConfigurationSettings.AppSettings
@@ -406,24 +406,29 @@ Public Class DSUpload
                                                  config("ftpUsername"), config("ftpPassword"), _
                                                  CInt(config("ftpPort")))
 
-        'Upload the file to the remote server
-        If client.Login() = True Then
-            client.UploadFile(strFileName)
+        Try
+            'Upload the file to the remote server
+            If client.Login() = True Then
+                client.UploadFile(strFileName)
+            End If
+            If client.MessageString.Length > 0 Then
+                Throw New Exception("FTP transfer of [" & strFileName & "] failed : " & client.MessageString)
+            End If
             Trace.Indent()
             Trace.WriteLineIf(swBoolean.Enabled, "- Successfully transfered [" & strFileName & _
                                                      "] file to remote server." & Date.Now.ToString())
             Trace.Unindent()
-        End If
-
-        If client.flag_bool = True Then
-            client.CloseConnection()
-            client = Nothing
-        End If
+        Finally
+            If client.flag_bool = True Then
+                client.CloseConnection()
+                client = Nothing
+            End If
+        End Try
     End Sub
 
     ''' <summary>
     ''' Downloads the returned status file and then deletes it on the server, so the same update is
-    ''' not fetched again. The delete runs whatever MessageString holds after the download.
+    ''' not fetched again. It is deleted only once it has arrived.
     ''' </summary>
     Private Sub ftpDownloadFile(ByVal strStagingUpdatePath As String)
         Dim config As NameValueCollection = ConfigurationSettings.AppSettings
@@ -431,31 +436,33 @@ Public Class DSUpload
                                                  config("ftpUsername"), config("ftpPassword"), _
                                                  CInt(config("ftpPort")))
 
-        'Start downloading ftp staging update file to local staging update directory
-        If client.Login() = True Then
-            Trace.WriteLineIf(swBoolean.Enabled, "3- Start downloading UpdateStagingData.xml file from remote server to update staging database.")
-            ' The remote name is fixed and must match the file the run looks for under the staging
-            ' update path.
-            client.DownloadFile("UpdateStagingData.xml", strStagingUpdatePath & "\UpdateStagingData.xml")
-            If client.MessageString.Length > 0 Then
-                Trace.Indent()
-                Trace.WriteLineIf(swBoolean.Enabled, "3.1- FTP client message : " & client.MessageString)
-                Trace.Unindent()
+        Try
+            'Start downloading ftp staging update file to local staging update directory
+            If client.Login() = True Then
+                Trace.WriteLineIf(swBoolean.Enabled, "3- Start downloading UpdateStagingData.xml file from remote server to update staging database.")
+                ' The remote name is fixed and must match the file the run looks for under the staging
+                ' update path.
+                client.DownloadFile("UpdateStagingData.xml", strStagingUpdatePath & "\UpdateStagingData.xml")
+                If client.MessageString.Length > 0 Then
+                    Trace.Indent()
+                    Trace.WriteLineIf(swBoolean.Enabled, "3.1- FTP client message : " & client.MessageString)
+                    Trace.Unindent()
+                Else
+                    'Start deleting uploaded ftp staging update file from remote server
+                    Trace.WriteLineIf(swBoolean.Enabled, "4- Delete UpdateStagingData.xml file from remote server.")
+                    client.DeleteFile("UpdateStagingData.xml")
+                    If client.MessageString.Length > 0 Then
+                        Trace.Indent()
+                        Trace.WriteLineIf(swBoolean.Enabled, "4.1- FTP client message : " & client.MessageString)
+                        Trace.Unindent()
+                    End If
+                End If
             End If
-
-            'Start deleting uploaded ftp staging update file from remote server
-            Trace.WriteLineIf(swBoolean.Enabled, "4- Delete UpdateStagingData.xml file from remote server.")
-            client.DeleteFile("UpdateStagingData.xml")
-            If client.MessageString.Length > 0 Then
-                Trace.Indent()
-                Trace.WriteLineIf(swBoolean.Enabled, "4.1- FTP client message : " & client.MessageString)
-                Trace.Unindent()
+        Finally
+            If client.flag_bool = True Then
+                client.CloseConnection()
+                client = Nothing
             End If
-        End If
-
-        If client.flag_bool = True Then
-            client.CloseConnection()
-            client = Nothing
-        End If
+        End Try
     End Sub
 End Class

@@ -134,6 +134,24 @@ Public Class DSUploadTests
     End Sub
 
     <Fact>
+    Public Sub RefusedUploadKeepsTheBatchForALaterRun()
+        ' A folder of the metadata file's name on the server makes it refuse the upload.
+        Dim strRemote As String = Path.Combine(Environment.GetEnvironmentVariable("RUN_DIR"), "ftp", "DSUploadMetaData.xml")
+        File.Delete(strRemote)
+        Directory.CreateDirectory(strRemote)
+        RunActionQuery("Insert into TblPublish(FileID, FilePath, PublishStatus) values (5, ""./publish/5.pdf"", 3)")
+        Try
+            RunService()
+        Finally
+            Directory.Delete(strRemote)
+        End Try
+
+        Assert.True(File.Exists("./publish/DSUploadMetaData.xml"))
+        Assert.Equal(0, RunScalarQuery("Select count(*) from TblWebServiceStatus"))
+        Assert.Contains("550", File.ReadAllText("./logs/DSError.Log"))
+    End Sub
+
+    <Fact>
     Public Sub TimerWaitsForOnStart()
         Dim objService As New DSUploadService.DSUpload
         Threading.Thread.Sleep(500)
