@@ -20,7 +20,7 @@ Public Class FtpClient
     ''' <summary>
     ''' True while the control connection is open.
     ''' </summary>
-    Public flag_bool As Boolean = False
+    Public Connected As Boolean = False
 
     Public Sub New(ByVal host As String, ByVal remotePath As String, ByVal username As String, _
                    ByVal password As String, ByVal port As Integer)
@@ -36,7 +36,7 @@ Public Class FtpClient
     ''' </summary>
     Public Function Login() As Boolean
         m_objControl = New TcpClient(m_strHost, m_intPort)
-        flag_bool = True
+        Connected = True
         m_objReader = New StreamReader(m_objControl.GetStream(), Encoding.ASCII)
         m_objWriter = New StreamWriter(m_objControl.GetStream(), Encoding.ASCII)
         m_objWriter.NewLine = vbCrLf
@@ -71,7 +71,7 @@ Public Class FtpClient
     Public Sub CloseConnection()
         SendCommand("QUIT")
         m_objControl.Close()
-        flag_bool = False
+        Connected = False
     End Sub
 
     Private Sub Transfer(ByVal strCommand As String, ByVal strLocalPath As String, ByVal blnUpload As Boolean)

@@ -419,7 +419,7 @@ Public Class DSUpload
                                                      "] file to remote server." & Date.Now.ToString())
             Trace.Unindent()
         Finally
-            If client.flag_bool = True Then
+            If client.Connected = True Then
                 client.CloseConnection()
                 client = Nothing
             End If
@@ -459,7 +459,7 @@ Public Class DSUpload
                 End If
             End If
         Finally
-            If client.flag_bool = True Then
+            If client.Connected = True Then
                 client.CloseConnection()
                 client = Nothing
             End If

@@ -19,7 +19,7 @@ Public Class FtpClientTests
         Assert.False(client.Login())
         Assert.StartsWith("530", client.MessageString)
         client.CloseConnection()
-        Assert.False(client.flag_bool)
+        Assert.False(client.Connected)
     End Sub
 
     <Fact>
