@@ -31,8 +31,8 @@ Public Class ErrorLog
     ' ====================================================================================================
     ' Class constants
     ' ====================================================================================================
-    Private Const m_strERROR_LOF_FILE_NAME_EXTENSION As String = ".Log"
-    Private Const m_strERROR_LOF_FILE_NAME As String = "Error"
+    Private Const m_strERROR_LOG_FILE_NAME_EXTENSION As String = ".Log"
+    Private Const m_strERROR_LOG_FILE_NAME As String = "Error"
 
     ' ====================================================================================================
     ' Private node names for the structure of the Error log xml document.
@@ -80,7 +80,7 @@ Public Class ErrorLog
         MyBase.New()
 
         Try
-            Initialise(m_strERROR_LOF_FILE_NAME, v_strErrorLogDirectory, v_strApplicationName)
+            Initialise(m_strERROR_LOG_FILE_NAME, v_strErrorLogDirectory, v_strApplicationName)
             Return
         Catch exception As Exception
             SetError(exception.ToString)
@@ -327,7 +327,7 @@ Public Class ErrorLog
     Public ReadOnly Property ErrorLogFileName() As String
         Get
             ' With the default constructor this gives "Error" & ".Log" = "Error.Log".
-            Return ErrorLogName & m_strERROR_LOF_FILE_NAME_EXTENSION
+            Return ErrorLogName & m_strERROR_LOG_FILE_NAME_EXTENSION
         End Get
     End Property
 
