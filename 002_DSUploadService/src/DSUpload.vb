@@ -7,7 +7,7 @@ Imports BrinoTor.GeneralRoutines
 Imports LorneZa.OLEDBDataServices
 Imports DalneTec.ErrorLog
 Imports BradaTor.EmailManager
-Imports System.configuration.configurationsettings
+Imports System.Configuration.ConfigurationSettings
 Imports RDMFTPClient.FtpClient
 Imports System.Collections.Specialized
 
@@ -338,13 +338,13 @@ Public Class DSUpload
                     End If
                     Query2.Dispose()
                 Else
-                    Dim strStartDate As Date
+                    Dim dtStartDate As Date
                     ' A null LastExecuted makes CDate throw, and the run ends in the error
                     ' handler.
-                    strStartDate = CDate(DS.Tables(0).Rows(0).Item("LastExecuted"))
+                    dtStartDate = CDate(DS.Tables(0).Rows(0).Item("LastExecuted"))
                     ' Example: a flag set 121 minutes ago sends the stall email. The email repeats
                     ' on every run until the flag is reset.
-                    If DateDiff(DateInterval.Minute, strStartDate, Now()) > 120 Then
+                    If DateDiff(DateInterval.Minute, dtStartDate, Now()) > 120 Then
                         blnGenEmail = True
                         Sendemail(ConfigurationSettings.AppSettings("wsto"), ConfigurationSettings.AppSettings("wsfrom"), _
                                     ConfigurationSettings.AppSettings("wssubject"), ConfigurationSettings.AppSettings("wsdynamiccontent"), _
