@@ -57,7 +57,6 @@
         MyBase.Install(mySavedState)
 
         Dim regKey As Microsoft.Win32.RegistryKey
-        regKey = Nothing
         regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("System\CurrentControlSet\Services\" & ServiceInstaller1.ServiceName, True)
         regKey.SetValue("Description", "Transfer published documents and metadata file to remote server.")
         regKey.Close()
